@@ -714,12 +714,14 @@ Out_of_CASE2:
                 ' For planes a negative ISGP was folded into the normal by INITPR. The point is
                 ' inside when it lies behind the normal.
                 INSD = -CInt(System.Math.Sign(AP(IPRB) * CMX + BP(IPRB) * CMY + CP(IPRB) * CMZ))
+                Exit Sub
             Case 2
                 INSD = -ISG
                 If System.Math.Abs(CMX) > AP(IPRB) Then Exit Sub
                 If System.Math.Abs(CMY) > BP(IPRB) Then Exit Sub
                 If System.Math.Abs(CMZ) > CP(IPRB) Then Exit Sub
                 INSD = ISG
+                Exit Sub
             Case 3
                 FINSD = CMX * CMX * AP(IPRB) + CMY * CMY * BP(IPRB) + _
                         CMZ * CMZ * CP(IPRB) - 1
