@@ -62,7 +62,6 @@ Public Class RayTracing2
         ' Each paint advances the state: -1 draws the prompt circle, 0 draws the title, and later
         ' paints render the chosen scene.
         Status = -1
-        AddHandler PictureBox1.Paint, AddressOf PictureBox1_Paint
     End Sub
     Public Sub PictureBox1_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles PictureBox1.Paint
         ' This Graphics is valid only during the Paint call, and RT_title and OUTP draw through
