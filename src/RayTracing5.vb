@@ -365,7 +365,7 @@ Public Class RayTracing5
                 Dim LENNO As Integer
 
                 COMBOSTR = ListBox1.Text
-                If Len(COMBOSTR) = 0 Then COMBOSTR = " 1, VB01.txt"
+                If Len(COMBOSTR) = 0 Then COMBOSTR = " 1, PLANTER.txt"
                 LENNO = Len(COMBOSTR) - 2
                 ' Keeps only the first two characters: " 7, ROT.txt" gives 7.
                 NewStatus = Val(COMBOSTR.Remove(2, LENNO))
@@ -575,7 +575,7 @@ Public Class RayTracing5
         '
         FILENO = FreeFile()
         COMBOSTR = ListBox1.Text
-        If Len(COMBOSTR) = 0 Then COMBOSTR = " 1, VB01.txt"
+        If Len(COMBOSTR) = 0 Then COMBOSTR = " 1, PLANTER.txt"
         LENNO = Len(COMBOSTR) - 2
         NewStatus = Val(COMBOSTR.Remove(2, LENNO))
         TextBox1.Text = CStr(COMBOSTR) + "入力、演算中"

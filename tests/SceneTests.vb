@@ -47,4 +47,12 @@ Public Class SceneTests
         Assert.Equal("違う入力を選択(反転)して下さい→", Status(window))
         Assert.Equal(0, Drawn(window, again))
     End Sub
+
+    <Fact>
+    Public Sub RayTracing5StartsFromItsFirstScene()
+        Dim unpicked = Paint(Titled("RayTracing5"))
+        Dim window = Titled("RayTracing5")
+        Pick(window, "PLANTER.txt")
+        Assert.Equal(0, Differences(unpicked, Paint(window)))
+    End Sub
 End Class
