@@ -7,10 +7,7 @@ Public Class ViewTests
         Dim window = Titled(name)
         Pick(window, "VB01.txt")
         Paint(window)
-        window.Controls("TextBox3").Text = "90"
-        window.Controls("TextBox4").Text = "30"
-        Click(window.Controls("Button1"))
-        Dim image = Paint(window)
+        Dim image = View(window, "90", "30")
         Assert.EndsWith("VB01.txt演算・表示完了", Status(window))
         ' Turned 90 degrees about Z and raised by 30 % of the distance, the eye looks along
         ' (-0.3055, 0.7637, 0.5687) at the sphere's centre: (0, 128, 255) times 0.2 + 0.8 * 0.6514.
@@ -28,13 +25,15 @@ Public Class ViewTests
         Dim window = Titled(name)
         Pick(window, "VB11.txt")
         Paint(window)
-        window.Controls("TextBox3").Text = "-180"
-        window.Controls("TextBox4").Text = "50"
-        Click(window.Controls("Button1"))
-        Dim limit = Paint(window)
-        window.Controls("TextBox3").Text = "-400"
-        window.Controls("TextBox4").Text = "90"
-        Click(window.Controls("Button1"))
-        Assert.Equal(0, Differences(limit, Paint(window)))
+        Dim limit = View(window, "-180", "50")
+        Assert.Equal(0, Differences(limit, View(window, "-400", "90")))
     End Sub
+
+    ' Fills the turn and raise boxes, presses 実行 and paints, as the button's own repaint does.
+    Private Function View(window As Form, turn As String, raise As String) As Bitmap
+        window.Controls("TextBox3").Text = turn
+        window.Controls("TextBox4").Text = raise
+        Click(window.Controls("Button1"))
+        Return Paint(window)
+    End Function
 End Class
