@@ -559,12 +559,17 @@ case4:
         TMN = 1.0E+10
         For IBV = 1 To IBVMX
             IPRA = MBV(IBV)
-            ' Values of 99 or more mean no bounding primitive. Otherwise a miss on the bound, or a
-            ' bound hit no nearer than the current best, skips the whole volume.
+            ' Values of 99 or more mean no bounding primitive. Otherwise a miss on the bound from
+            ' outside it, or a bound hit no nearer than the current best, skips the whole volume.
             If IPRA < 99 Then
                 CROSSP()
-                If ICROSS < 0 Then Continue For
-                If T >= TMN Then Continue For
+                If ICROSS < 0 Then
+                    XIN = CX : YIN = CY : ZIN = CZ : IPRB = IPRA
+                    INSIDE()
+                    If INSD < 0 Then Continue For
+                ElseIf T >= TMN Then
+                    Continue For
+                End If
             End If
             For IORB = 1 To IORBMX(IBV)
                 IOR = MOR(IBV, IORB)
@@ -720,8 +725,9 @@ CROSSAND:       Next
                     CC = CC + 2.0 * (CMX * CMY * AXY _
                         + CMY * CMZ * AYZ + CMZ * CMX * AZX)
                 End If
+                ' A ray along a left-out axis, as along a cylinder, gives AC = 0 and meets no wall.
                 DC = BC * BC - AC * CC
-                If DC < 0.0 Then ICROSS = -1 : Return
+                If DC < 0.0 Or AC = 0 Then ICROSS = -1 : Return
                 If ISGO > 0 Then
                     T = (-BC - Sqrt(DC)) / AC
                 Else
@@ -987,8 +993,11 @@ skip_specular:
             IPRA = MBV(IBV)
             If IPRA < 99 Then
                 CROSSP()
-                If ICROSS < 0 Then Continue For
-
+                If ICROSS < 0 Then
+                    XIN = CX : YIN = CY : ZIN = CZ : IPRB = IPRA
+                    INSIDE()
+                    If INSD < 0 Then Continue For
+                End If
             End If
             For IORB = 1 To IORBMX(IBV)
                 IOR = MOR(IBV, IORB)

@@ -476,10 +476,15 @@ Public Class RayTracing2
             IPRA = MBV(IBV)
             If IPRA < 99 Then
                 CROSSP()
-                ' A missed bounding primitive, or one entered beyond the best hit so far, skips
-                ' the whole object.
-                If ICROSS < 0 Then Continue For
-                If T >= TMN Then Continue For
+                ' A bounding primitive missed from outside it, or one entered beyond the best hit
+                ' so far, skips the whole object.
+                If ICROSS < 0 Then
+                    XIN = CX : YIN = CY : ZIN = CZ : IPRB = IPRA
+                    INSIDE()
+                    If INSD < 0 Then Continue For
+                ElseIf T >= TMN Then
+                    Continue For
+                End If
             End If
             For IORB = 1 To IORBMX(IBV)
                 IOR = MOR(IBV, IORB)
@@ -635,8 +640,9 @@ Out_of_CROSS_Loop:
                 End If
                 ' This solves AC·t² + 2BC·t + CC = 0. The minus root is taken when ISGO > 0 and
                 ' the plus root otherwise.
+                ' A ray along a left-out axis, as along a cylinder, gives AC = 0 and meets no wall.
                 DC = BC * BC - AC * CC
-                If DC < 0 Then
+                If DC < 0 Or AC = 0 Then
                     ICROSS = -1
                 Else
                     If ISGO > 0 Then
@@ -871,7 +877,11 @@ Out_of_ILGNext:
             IPRA = MBV(IBV)
             If IPRA < 99 Then
                 CROSSP()
-                If ICROSS < 0 Then Continue For
+                If ICROSS < 0 Then
+                    XIN = CX : YIN = CY : ZIN = CZ : IPRB = IPRA
+                    INSIDE()
+                    If INSD < 0 Then Continue For
+                End If
             End If
             For IORB = 1 To IORBMX(IBV)
                 IOR = MOR(IBV, IORB)

@@ -517,12 +517,17 @@ START100:
         TMN = 1.0E+10
         For IBV = 1 To IBVMX
             IPRA = MBV(IBV)
-            ' A bounding primitive that is missed, or lies beyond the best hit so far, skips its
-            ' whole group.
+            ' A bounding primitive that is missed from outside it, or lies beyond the best hit so
+            ' far, skips its whole group.
             If IPRA < 99 Then
                 Call CROSSP()
-                If ICROSS < 0 Then Continue For
-                If T >= TMN Then Continue For
+                If ICROSS < 0 Then
+                    XIN = CX : YIN = CY : ZIN = CZ : IPRB = IPRA
+                    Call INSIDE()
+                    If INSD < 0 Then Continue For
+                ElseIf T >= TMN Then
+                    Continue For
+                End If
             End If
             For IORB = 1 To IORBMX(IBV)
                 IOR = MOR(IBV, IORB)
@@ -643,8 +648,9 @@ NEXTIAND:
                     BC = BC + (CMX * VY + CMY * VX) * AXY + (CMY * VZ + CMZ * VY) * AYZ + (CMZ * VX + CMX * VZ) * AZX
                     CC = CC + 2.0 * (CMX * CMY * AXY + CMY * CMZ * AYZ + CMZ * CMX * AZX)
                 End If
+                ' A ray along a left-out axis, as along a cylinder, gives AC = 0 and meets no wall.
                 DC = BC * BC - AC * CC
-                If DC < 0 Then
+                If DC < 0 Or AC = 0 Then
                     ICROSS = -1
                 Else
                     If ISGO > 0 Then T = (-BC - Math.Sqrt(DC)) / AC Else T = (-BC + Math.Sqrt(DC)) / AC
@@ -840,7 +846,11 @@ ENDLOOP5:
             ' directional.
             If IPRA < 99 Then
                 Call CROSSP()
-                If ICROSS < 0 Then Continue For
+                If ICROSS < 0 Then
+                    XIN = CX : YIN = CY : ZIN = CZ : IPRB = IPRA
+                    Call INSIDE()
+                    If INSD < 0 Then Continue For
+                End If
             End If
             For IORB = 1 To IORBMX(IBV)
                 IOR = MOR(IBV, IORB)

@@ -696,13 +696,16 @@ Public Class RayTracing4
         For IBV = 1 To IBVMX ' *** loop thru the bounding volumes or sets
             IPRA = MBV(IBV)
             'IF this is a simple bounding object (code < 99), skip the set
-            'when the ray misses it or hits it farther than the closest hit.
+            'when the ray misses it from outside or hits it farther than the closest hit.
             If IPRA < 99 Then
                 Call CROSSP()
                 If ICROSS < 0 Then
-                    Continue For
-                End If
-                If T >= TMN Then
+                    XIN = CX : YIN = CY : ZIN = CZ : IPRB = IPRA
+                    Call INSIDE()
+                    If INSD < 0 Then
+                        Continue For
+                    End If
+                ElseIf T >= TMN Then
                     Continue For
                 End If
             End If
@@ -875,8 +878,9 @@ cont_and:
                     CC = CC + 2 * (CMX * CMY * AXY + CMY * CMZ * AYZ + _
                                    CMZ * CMX * AZX)
                 End If
+                ' A ray along a left-out axis, as along a cylinder, gives AC = 0 and meets no wall.
                 DC = BC * BC - AC * CC
-                If DC < 0 Then
+                If DC < 0 Or AC = 0 Then
                     ICROSS = -1
                     Exit Sub
                 End If
@@ -1169,7 +1173,11 @@ cont_and:
             If IPRA < 99 Then
                 Call CROSSP()
                 If ICROSS < 0 Then
-                    Continue For
+                    XIN = CX : YIN = CY : ZIN = CZ : IPRB = IPRA
+                    Call INSIDE()
+                    If INSD < 0 Then
+                        Continue For
+                    End If
                 End If
             End If
             For IORB = 1 To IORBMX(IBV)

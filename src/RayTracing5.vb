@@ -876,13 +876,17 @@ Public Class RayTracing5
         TMN = 10000000000.0F
         For IBV = 1 To IBVMX
             IPRA = MBV(IBV)
-            ' A bounding primitive below 99 is tried first. If the ray misses it, or meets it
-            ' beyond the best hit so far, the whole OR-set is skipped.
+            ' A bounding primitive below 99 is tried first. If the ray misses it from outside, or
+            ' meets it beyond the best hit so far, the whole OR-set is skipped.
             If IPRA < 99 Then
                 CROSSP()
-                If ICROSS < 0 Then Continue For
-                '
-                If T >= TMN Then Continue For
+                If ICROSS < 0 Then
+                    XIN = CX : YIN = CY : ZIN = CZ : IPRB = IPRA
+                    INSIDE()
+                    If INSD < 0 Then Continue For
+                ElseIf T >= TMN Then
+                    Continue For
+                End If
             End If
             For IORB = 1 To IORBMX(IBV)
                 IOR = MOR(IBV, IORB)
@@ -1031,8 +1035,9 @@ NOBOX:
                     CC = CC + 2 * (CMX * CMY * AXY + CMY * CMZ * AYZ + CMZ * CMX * AZX)
                 End If
                 '  end of irot .eq.1
+                ' A ray along a left-out axis, as along a cylinder, gives AC = 0 and meets no wall.
                 DC = BC * BC - AC * CC
-                If DC < 0.0 Then
+                If DC < 0.0 Or AC = 0 Then
                     ICROSS = -1
                     Exit Sub
                 End If
@@ -1309,7 +1314,11 @@ NEXTLIGHT:
             IPRA = MBV(IBV)
             If IPRA < 99 Then
                 CROSSP()
-                If ICROSS < 0 Then Continue For
+                If ICROSS < 0 Then
+                    XIN = CX : YIN = CY : ZIN = CZ : IPRB = IPRA
+                    INSIDE()
+                    If INSD < 0 Then Continue For
+                End If
                 '
             End If
             For IORB = 1 To IORBMX(IBV)

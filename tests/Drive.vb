@@ -48,6 +48,13 @@ Friend Module Drive
         Next
     End Sub
 
+    ' Writes a scene file beside the program, adds it to the list as "NN, FILE" and picks it.
+    Sub Pick(window As Form, item As String, scene As String)
+        IO.File.WriteAllText(item.Substring(4), scene)
+        List(window).Items.Add(item)
+        Pick(window, item.Substring(4))
+    End Sub
+
     Sub Click(button As Control)
         GetType(Control).GetMethod("OnClick", Hidden).Invoke(button, {EventArgs.Empty})
     End Sub
