@@ -116,15 +116,19 @@ Public Class RayTracing
                 'Init,Start
                 TextBox1.Text = "タイトル画面実行ＯＫ？"
                 TextBox1.Refresh()
-                g.DrawEllipse(New Pen(Color.Red, 20), 120, 40, 400, 400)
+                Using RingPen As New Pen(Color.Red, 20)
+                    g.DrawEllipse(RingPen, 120, 40, 400, 400)
+                End Using
                 oldStatus = Status
                 Status = 0
             Case 0
                 TextBox1.Text = "タイトル画面作成中．．．"
                 TextBox1.Refresh()
                 RT_title()
-                g.DrawString("３次元グラフィックス：", New Font("ＭＳゴシック", 24), Brushes.AntiqueWhite, New PointF(40, 20))
-                g.DrawString("ＲａｙＴｒａｃｉｎｇ", New Font("ＭＳゴシック", 40), Brushes.AntiqueWhite, New PointF(60, 60))
+                Using TitleFont As New Font("ＭＳゴシック", 24), BigFont As New Font("ＭＳゴシック", 40)
+                    g.DrawString("３次元グラフィックス：", TitleFont, Brushes.AntiqueWhite, New PointF(40, 20))
+                    g.DrawString("ＲａｙＴｒａｃｉｎｇ", BigFont, Brushes.AntiqueWhite, New PointF(60, 60))
+                End Using
                 TextBox1.Text = "タイトル画面完了"
                 TextBox1.Refresh()
                 oldStatus = Status
@@ -140,7 +144,12 @@ Public Class RayTracing
                 ' The first render after the title always runs. After that, only a change of scene
                 ' renders again.
                 If NewStatus <> Status Or oldStatus = 0 Then
-                    RT_main(e)
+                    Try
+                        RT_main(e)
+                    Finally
+                        ' A render that throws, as on a bad scene file, still clears the flag.
+                        ProssecingSw = 0
+                    End Try
                     oldStatus = Status
                     Status = NewStatus
                 Else
@@ -172,7 +181,9 @@ Public Class RayTracing
                 ig = (x * 12 + y * 16) / (12 + 16 + 36)
 
                 c = Color.FromArgb(ir, z, ig, ib)
-                g.DrawLine(New Pen(c, 1), px1, py1, px2, py2)
+                Using LinePen As New Pen(c, 1)
+                    g.DrawLine(LinePen, px1, py1, px2, py2)
+                End Using
 
             Next
         Next
@@ -194,7 +205,12 @@ Public Class RayTracing
 
         IYSMX = 479
 
-        DATAIN()
+        Try
+            DATAIN()
+        Finally
+            ' This closes the scene file also when its reading fails.
+            FileClose()
+        End Try
         INITPR()
 
         For IY = 0 To IYMX
@@ -1195,8 +1211,10 @@ skip_reflection:
         ib = BL
         ' RD..BL are capped at 255 by the caller, because FromArgb rejects values outside 0..255.
         c = Color.FromArgb(z, ir, ig, ib)
-        g.DrawLine(New Pen(c, 1), px1, py1, px2, py2)
-        g.DrawLine(New Pen(c, 1), px1, py2, px2, py1)
+        Using LinePen As New Pen(c, 1)
+            g.DrawLine(LinePen, px1, py1, px2, py2)
+            g.DrawLine(LinePen, px1, py2, px2, py1)
+        End Using
 
     End Sub
 

@@ -73,17 +73,21 @@ Public Class RayTracing2
             Case -1
                 TextBox1.Text = "タイトル画面実行ＯＫ？"
                 TextBox1.Refresh()
-                g.DrawEllipse(New Pen(Color.Red, 20), 120, 40, 400, 400)
+                Using RingPen As New Pen(Color.Red, 20)
+                    g.DrawEllipse(RingPen, 120, 40, 400, 400)
+                End Using
                 oldStatus = Status
                 Status = 0
             Case 0
                 TextBox1.Text = "タイトル画面作成中．．．"
                 TextBox1.Refresh()
                 RT_title()
-                g.DrawString("３次元グラフィックス：", New Font("ＭＳゴシック", 24), _
-                   Brushes.AntiqueWhite, New PointF(40, 20))
-                g.DrawString("ＲａｙＴｒａｃｉｎｇ", New Font("ＭＳゴシック", 40), _
-                   Brushes.AntiqueWhite, New PointF(60, 60))
+                Using TitleFont As New Font("ＭＳゴシック", 24), BigFont As New Font("ＭＳゴシック", 40)
+                    g.DrawString("３次元グラフィックス：", TitleFont, _
+                       Brushes.AntiqueWhite, New PointF(40, 20))
+                    g.DrawString("ＲａｙＴｒａｃｉｎｇ", BigFont, _
+                       Brushes.AntiqueWhite, New PointF(60, 60))
+                End Using
                 TextBox1.Text = "タイトル画面完了"
                 TextBox1.Refresh()
                 oldStatus = Status
@@ -104,7 +108,12 @@ Public Class RayTracing2
                 ' The first paint after the title always renders. Later paints render only when
                 ' the selection changes.
                 If NewStatus <> Status Or oldStatus = 0 Then
-                    RT_main(e)
+                    Try
+                        RT_main(e)
+                    Finally
+                        ' A render that throws, as on a bad scene file, still clears the flag.
+                        ProssecingSw = 0
+                    End Try
                     oldStatus = Status
                     Status = NewStatus
                 Else
@@ -127,7 +136,9 @@ Public Class RayTracing2
                 ' 255 over the 640×480 loop.
                 DCOLOR = Color.FromArgb(CInt(IX / 4 + 64), GRN, CInt((IX * 12 + IY * 16) / 64), _
                         CInt(220 - IX / 4))
-                g.DrawLine(New Pen(DCOLOR, 1), CSng(IX), CSng(IY), CSng(IX + 1), CSng(IY))
+                Using LinePen As New Pen(DCOLOR, 1)
+                    g.DrawLine(LinePen, CSng(IX), CSng(IY), CSng(IX + 1), CSng(IY))
+                End Using
             Next
         Next
     End Sub
@@ -141,7 +152,12 @@ Public Class RayTracing2
     End Sub
     Public Sub RT_main(ByVal e As PaintEventArgs)
         IYSMX = 479
-        DATAIN()
+        Try
+            DATAIN()
+        Finally
+            ' This closes the scene file also when its reading fails.
+            FileClose()
+        End Try
         INITPR()
         ' Each axis is sampled twice per pixel unit. With IXMX1 = 320 the values are IXMX = 319,
         ' XMXH = 159.5 and IXMX2 = 639, so XS runs from -159.5 to 160 in steps of 0.5 while IX
@@ -1075,7 +1091,9 @@ Out_of_Shadow:
         IYS = CSng(IYSMX - IY)
         ColorW = Color.FromArgb(255, CInt(RD), CInt(GR), CInt(BL))
         ' A 0.1-long line paints a single pixel.
-        g.DrawLine(New Pen(ColorW, 1), IXS, IYS, CSng(IXS + 0.1), CSng(IYS + 0.1))
+        Using LinePen As New Pen(ColorW, 1)
+            g.DrawLine(LinePen, IXS, IYS, CSng(IXS + 0.1), CSng(IYS + 0.1))
+        End Using
     End Sub
     Private Sub ListBox1_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ListBox1.SelectedIndexChanged
     End Sub

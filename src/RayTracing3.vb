@@ -86,14 +86,18 @@ Public Class RayTracing3
             Case 0 'title draw
                 ' The title gradient drawn next has alpha 64 to 223, so this ring shows through
                 ' it.
-                g.DrawEllipse(New Pen(Color.Red, 20), 120, 40, 400, 400)
+                Using RingPen As New Pen(Color.Red, 20)
+                    g.DrawEllipse(RingPen, 120, 40, 400, 400)
+                End Using
                 TextBox1.Text = "タイトル画面作成中．．．"
                 TextBox1.Refresh()
                 RT_title()
-                g.DrawString("３次元グラフィックス：", New Font("ＭＳゴシック", 24), _
-                       Brushes.AntiqueWhite, New PointF(40, 20))
-                g.DrawString("ＲａｙＴｒａｃｉｎｇ", New Font("ＭＳゴシック", 40), _
-                       Brushes.AntiqueWhite, New PointF(60, 60))
+                Using TitleFont As New Font("ＭＳゴシック", 24), BigFont As New Font("ＭＳゴシック", 40)
+                    g.DrawString("３次元グラフィックス：", TitleFont, _
+                           Brushes.AntiqueWhite, New PointF(40, 20))
+                    g.DrawString("ＲａｙＴｒａｃｉｎｇ", BigFont, _
+                           Brushes.AntiqueWhite, New PointF(60, 60))
+                End Using
                 TextBox1.Text = "タイトル画面完了"
                 TextBox1.Refresh()
                 oldStatus = Status
@@ -107,7 +111,12 @@ Public Class RayTracing3
                 'if button 1click, review data
                 Select Case ReviewSw
                     Case 1
-                        RT_main(e)
+                        Try
+                            RT_main(e)
+                        Finally
+                            ' A render that throws, as on a bad scene file, still clears the flag.
+                            ProcessingSw = 0
+                        End Try
                         ' Re-rendering leaves Status unchanged, so a later pick of another file
                         ' still counts as new.
                         ReviewSw = 0
@@ -122,7 +131,11 @@ Public Class RayTracing3
                         ' The first render after the title always runs. Otherwise the same file is
                         ' not traced again unless the button asks for it.
                         If (NewStatus <> Status) Or oldStatus = 0 Then
-                            RT_main(e)
+                            Try
+                                RT_main(e)
+                            Finally
+                                ProcessingSw = 0
+                            End Try
                             oldStatus = Status
                             Status = NewStatus
                         Else
@@ -152,7 +165,9 @@ Public Class RayTracing3
                 B = 220 - J / 4
                 Dim F As Integer = (J * 12 + I * 16) / 64
                 crvfix = Color.FromArgb(J / 4 + 64, R, F, B)
-                g.DrawLine(New Pen(crvfix), S, Y, S + 1, Y)
+                Using LinePen As New Pen(crvfix)
+                    g.DrawLine(LinePen, S, Y, S + 1, Y)
+                End Using
             Next J
         Next I
     End Sub
@@ -192,7 +207,12 @@ Public Class RayTracing3
         ' DATAIN must run before INITPR on every render. INITPR converts the primitive data, KPR,
         ' the view vector and D in place, and only a fresh read keeps those conversions and the
         ' viewpoint rotation from piling up.
-        Call DATAIN()
+        Try
+            Call DATAIN()
+        Finally
+            ' This closes the scene file also when its reading fails.
+            FileClose()
+        End Try
         Call INITPR()
         ' Each axis is sampled at half steps, so IXMX1 = 320 gives IX = 0..639.
         IXMX2 = IXMX1 * 2 - 1
@@ -1007,6 +1027,8 @@ Label30:
         Jg = GR
         Jb = BL
         crvfix = Color.FromArgb(Ja, Jr, Jg, Jb)
-        g.DrawLine(New Pen(crvfix), IX, YS, XS, YE)
+        Using LinePen As New Pen(crvfix)
+            g.DrawLine(LinePen, IX, YS, XS, YE)
+        End Using
     End Sub
 End Class

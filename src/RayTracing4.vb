@@ -101,12 +101,16 @@ Public Class RayTracing4
 
         Select Case Status
             Case 0
-                g.DrawEllipse(New Pen(Color.Red, 20), 120, 40, 400, 400)
+                Using RingPen As New Pen(Color.Red, 20)
+                    g.DrawEllipse(RingPen, 120, 40, 400, 400)
+                End Using
                 TextBox1.Text = "タイトル画面作成中．．．"
                 TextBox1.Refresh()
                 Call RT_title()                   'タイトル画面作成のサブ
-                g.DrawString("３次元グラフィックス：", New Font("ＭＳゴシック", 24), Brushes.AntiqueWhite, New PointF(40, 20))
-                g.DrawString("ＲａｙＴｒａｃｉｎｇ", New Font("ＭＳゴシック", 40), Brushes.AntiqueWhite, New PointF(60, 60))
+                Using TitleFont As New Font("ＭＳゴシック", 24), BigFont As New Font("ＭＳゴシック", 40)
+                    g.DrawString("３次元グラフィックス：", TitleFont, Brushes.AntiqueWhite, New PointF(40, 20))
+                    g.DrawString("ＲａｙＴｒａｃｉｎｇ", BigFont, Brushes.AntiqueWhite, New PointF(60, 60))
+                End Using
                 TextBox1.Text = "タイトル画面完了"
                 TextBox1.Refresh()
                 oldStatus = Status
@@ -124,7 +128,12 @@ Public Class RayTracing4
                 ' settings, bypassing the change test.
                 Select Case ReviewSw
                     Case 1
-                        Call RT_main(e)
+                        Try
+                            Call RT_main(e)
+                        Finally
+                            ' A render that throws, as on a bad scene file, still clears the flag.
+                            ProcessingSw = 0
+                        End Try
                         ReviewSw = 0
                         ProcessingSw = 0
 
@@ -141,7 +150,11 @@ Public Class RayTracing4
                         ' The scene is drawn only when the selection differs from the last one, or
                         ' for the first render after the title, while oldStatus is still 0.
                         If ((NewStatus <> Status) Or (oldStatus) = 0) Then
-                            Call RT_main(e)
+                            Try
+                                Call RT_main(e)
+                            Finally
+                                ProcessingSw = 0
+                            End Try
                             oldStatus = Status
                             Status = NewStatus
                         Else
@@ -183,7 +196,9 @@ Public Class RayTracing4
                 B = (GS * 12 + GST * 16) / 64
                 '矩形関数の色をタイトル画面用のRBG値とする
                 rgbX = Color.FromArgb(R, BG, B, GN)
-                g.DrawLine(New Pen(rgbX, 1), GSX, GSY, GSX1, GSY1)
+                Using LinePen As New Pen(rgbX, 1)
+                    g.DrawLine(LinePen, GSX, GSY, GSX1, GSY1)
+                End Using
             Next GS
         Next GST
     End Sub
@@ -229,7 +244,12 @@ Public Class RayTracing4
         ' OUTP flips Y against this bottom row of the 480-pixel box, so IY = 0 is drawn at the
         ' bottom.
         IYSMX = 479
-        Call DATAIN()          'データ入力のサブ
+        Try
+            Call DATAIN()          'データ入力のサブ
+        Finally
+            ' This closes the scene file also when its reading fails.
+            FileClose()
+        End Try
         ' INITPR rewrites object coefficients in place, so it must run exactly once after each
         ' DATAIN.
         Call INITPR()
@@ -1391,6 +1411,8 @@ end_shadow:
         GN = GR
         B = BL
         rgbX = Color.FromArgb(Alp, R, GN, B)
-        g.DrawLine(New Pen(rgbX, 1), IX, IYSMX - IY, IX2, IY2)
+        Using LinePen As New Pen(rgbX, 1)
+            g.DrawLine(LinePen, IX, IYSMX - IY, IX2, IY2)
+        End Using
     End Sub
 End Class

@@ -330,17 +330,21 @@ Public Class RayTracing5
         ' paint renders a scene.
         Select Case Status
             Case 0
-                g.DrawEllipse(New Pen(System.Drawing.Color.Red, 20), 120, 40, _
-                            400, 400)
+                Using RingPen As New Pen(System.Drawing.Color.Red, 20)
+                    g.DrawEllipse(RingPen, 120, 40, _
+                                400, 400)
+                End Using
                 TextBox1.Text = "タイトル画面作成中．．．"
                 TextBox1.Refresh()
                 RT_title()
-                g.DrawString("３次元グラフィックス：", _
-                    New Font("ＭＳゴシック", 24), Brushes.AntiqueWhite, _
-                    New System.Drawing.PointF(40.0F, 20.0F))
-                g.DrawString("ＲａｙＴｒａｃｉｎｇ", _
-                    New Font("ＭＳゴシック", 40), Brushes.AntiqueWhite, _
-                    New System.Drawing.PointF(60.0F, 60.0F))
+                Using TitleFont As New Font("ＭＳゴシック", 24), BigFont As New Font("ＭＳゴシック", 40)
+                    g.DrawString("３次元グラフィックス：", _
+                        TitleFont, Brushes.AntiqueWhite, _
+                        New System.Drawing.PointF(40.0F, 20.0F))
+                    g.DrawString("ＲａｙＴｒａｃｉｎｇ", _
+                        BigFont, Brushes.AntiqueWhite, _
+                        New System.Drawing.PointF(60.0F, 60.0F))
+                End Using
                 TextBox1.Text = "タイトル画面完了"
                 TextBox1.Refresh()
                 oldStatus = Status
@@ -357,7 +361,12 @@ Public Class RayTracing5
             ' Button1 sets ReviewSw to re-render the current scene with the new view values,
             ' bypassing the same-selection check.
             Case 1
-                RT_main(e)
+                Try
+                    RT_main(e)
+                Finally
+                    ' A render that throws, as on a bad scene file, still clears the flag.
+                    ProcessingSw = 0
+                End Try
                 ReviewSw = 0
                 ProcessingSw = 0
             Case 0
@@ -372,7 +381,11 @@ Public Class RayTracing5
                 ' A scene is rendered only when the selection changes or on the first paint after
                 ' the title. Repainting the same item shows a hint instead.
                 If NewStatus <> Status Or oldStatus = 0 Then
-                    RT_main(e)
+                    Try
+                        RT_main(e)
+                    Finally
+                        ProcessingSw = 0
+                    End Try
                     oldStatus = Status
                     Status = NewStatus
                 Else
@@ -414,7 +427,9 @@ Public Class RayTracing5
                 ' Color.FromArgb takes alpha first, so IR sets the alpha (64..224) and Y1 the red.
                 ' All four stay within 0..255: IB peaks at 240 and IG bottoms out at 60.
                 COL = Color.FromArgb(IR, Y1, IB, IG)
-                g.DrawLine(New System.Drawing.Pen(COL, 1), X1, Y2, X2, Y3)
+                Using LinePen As New System.Drawing.Pen(COL, 1)
+                    g.DrawLine(LinePen, X1, Y2, X2, Y3)
+                End Using
             Next IX
         Next IY
     End Sub
@@ -451,7 +466,12 @@ Public Class RayTracing5
         ' DATAIN must run before every INITPR. INITPR rewrites KPR, AP, BP, CP, ISGP, VPNAX and
         ' VPNAY in place, and only a fresh read keeps it from applying twice. This also makes the
         ' view rotation start from the file's view each time instead of adding up.
-        DATAIN()
+        Try
+            DATAIN()
+        Finally
+            ' This closes the scene file also when its reading fails.
+            FileClose()
+        End Try
 
         '    at StartMain                                               
         INITPR()
@@ -1549,7 +1569,9 @@ SHADOWEND:
         ' Alpha 255 makes the pixel opaque. RD, GR and BL were capped at 255 in RT_main.
         COL = Color.FromArgb(IR, IG, IB, IC)
 
-        g.DrawLine(New System.Drawing.Pen(COL, 1), X1, Y1, X2, Y2)
+        Using LinePen As New System.Drawing.Pen(COL, 1)
+            g.DrawLine(LinePen, X1, Y1, X2, Y2)
+        End Using
 
     End Sub
 End Class
