@@ -120,7 +120,6 @@ Public Class RayTracing3
                         ' Re-rendering leaves Status unchanged, so a later pick of another file
                         ' still counts as new.
                         ReviewSw = 0
-                        ProcessingSw = 0
                     Case 0
                         DataStr = ListBox1.Text
                         ' Item text is " n, FILE". Removing all but the first two characters

@@ -135,7 +135,6 @@ Public Class RayTracing4
                             ProcessingSw = 0
                         End Try
                         ReviewSw = 0
-                        ProcessingSw = 0
 
                     Case 0
                         StatusV = ListBox1.Text

@@ -368,7 +368,6 @@ Public Class RayTracing5
                     ProcessingSw = 0
                 End Try
                 ReviewSw = 0
-                ProcessingSw = 0
             Case 0
                 Dim COMBOSTR As String
                 Dim LENNO As Integer
