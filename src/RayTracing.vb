@@ -5,7 +5,7 @@ Public Class RayTracing
     Dim Status As Integer
     Dim oldStatus As Integer
     Dim NewStatus As Integer
-    Dim ProssecingSw As Integer = 0
+    Dim ProcessingSw As Integer = 0
 
     'Light
     Dim ILGMX As Integer = 20
@@ -135,7 +135,7 @@ Public Class RayTracing
                 Status = 1
             Case Else
                 ' This prevents a second render from starting while one is running.
-                If ProssecingSw = 1 Then Return Else ProssecingSw = 1
+                If ProcessingSw = 1 Then Return Else ProcessingSw = 1
                 x = ListBox1.Text
                 If Len(x) = 0 Then x = " 1, VB01.txt"
                 r = Len(x) - 2
@@ -148,7 +148,7 @@ Public Class RayTracing
                         RT_main(e)
                     Finally
                         ' A render that throws, as on a bad scene file, still clears the flag.
-                        ProssecingSw = 0
+                        ProcessingSw = 0
                     End Try
                     oldStatus = Status
                     Status = NewStatus
@@ -156,7 +156,7 @@ Public Class RayTracing
                     TextBox1.Text = "違う入力を選択(反転)して下さい→"
                     TextBox1.Refresh()
                 End If
-                ProssecingSw = 0
+                ProcessingSw = 0
         End Select
     End Sub
     Sub RT_title()
@@ -191,7 +191,7 @@ Public Class RayTracing
 
     'Click "実行" and Paint Status
     Private Sub JobStart_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles JobStart.Click
-        If ProssecingSw = 1 Then Return
+        If ProcessingSw = 1 Then Return
         ' The render itself runs inside the Paint handler.
         PictureBox1.Refresh()
     End Sub

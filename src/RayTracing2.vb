@@ -3,7 +3,7 @@ Public Class RayTracing2
     Dim Status As Integer
     Dim oldStatus As Integer
     Dim NewStatus As Integer
-    Dim ProssecingSw As Integer = 0
+    Dim ProcessingSw As Integer = 0
     Dim ILGMX As Integer = 20
     Dim LGX(ILGMX), LGY(ILGMX), LGZ(ILGMX), LGA(ILGMX) As Single
     Dim LXA(ILGMX), LYA(ILGMX), LZA(ILGMX) As Single
@@ -95,8 +95,8 @@ Public Class RayTracing2
             Case Else
                 ' This blocks a new render while one is running, and JobStart_Click checks the
                 ' same flag.
-                If ProssecingSw = 1 Then Exit Sub
-                ProssecingSw = 1
+                If ProcessingSw = 1 Then Exit Sub
+                ProcessingSw = 1
                 NewS = ListBox1.Text
                 ' An empty selection falls back to the first scene.
                 If Len(NewS) = 0 Then NewS = " 1, VB01.txt"
@@ -112,7 +112,7 @@ Public Class RayTracing2
                         RT_main(e)
                     Finally
                         ' A render that throws, as on a bad scene file, still clears the flag.
-                        ProssecingSw = 0
+                        ProcessingSw = 0
                     End Try
                     oldStatus = Status
                     Status = NewStatus
@@ -120,7 +120,7 @@ Public Class RayTracing2
                     TextBox1.Text = "違う入力を選択(反転)して下さい→"
                     TextBox1.Refresh()
                 End If
-                ProssecingSw = 0
+                ProcessingSw = 0
         End Select
     End Sub
     Public Sub RT_title()
@@ -143,7 +143,7 @@ Public Class RayTracing2
         Next
     End Sub
     Private Sub JobStart_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles JobStart.Click
-        If ProssecingSw = 1 Then Exit Sub
+        If ProcessingSw = 1 Then Exit Sub
         ' Rendering happens only inside Paint, so Refresh is what starts the job.
         PictureBox1.Refresh()
     End Sub
