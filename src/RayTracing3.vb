@@ -71,7 +71,7 @@ Public Class RayTracing3
     Dim ENGYA, ENGYP, CPW, PX, PY, PZ, VXA, VYA, VZA As Single
     Dim IOUTT As Integer
 
-    Private Sub RayTracing2_Load(ByVal sender As System.Object, _
+    Private Sub RayTracing3_Load(ByVal sender As System.Object, _
                 ByVal e As System.EventArgs) Handles MyBase.Load
         Status = 0
         ProcessingSw = 0

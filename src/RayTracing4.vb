@@ -86,7 +86,7 @@ Public Class RayTracing4
     Dim IPRS(ILVLMX), IOUTS(ILVLMX), ILVLS(ILVLMX) As Integer
 
     '系全体共通でフォームロード時に実行、プログラムの開始とともに初期値設定
-    Private Sub RayTracing2_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub RayTracing4_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Status = 0
         ProcessingSw = 0
         PictureBox1.Refresh()

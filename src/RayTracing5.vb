@@ -312,7 +312,7 @@ Public Class RayTracing5
     Dim VZA As Single
     Dim IOUTT As Integer
 
-    Private Sub RayTracing2_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub RayTracing5_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Status = 0
         ProcessingSw = 0
