@@ -165,24 +165,23 @@ Public Class RayTracing
         For y = 0 To 479
             TextBox2.Text = Str(y)
             TextBox2.Refresh()
-            ' Alpha fades from 240 at the top row to 0 at the bottom.
-            z = 240 - y / 2
-            Dim px1, py1, px2, py2 As Single
+            ' Red fades from 240 at the top row to 0 at the bottom.
+            ir = 240 - y / 2
+            Dim px1, py1, px2 As Single
             py1 = y
-            py2 = py1
             For x = 0 To 639
                 px1 = x
                 px2 = px1 + 1.0
 
                 ' All channels stay within 0..255. For example, green peaks at (12·639+16·479)/64
                 ' ≈ 240.
-                ir = x / 4 + 64
+                z = x / 4 + 64
                 ib = 220 - x / 4
-                ig = (x * 12 + y * 16) / (12 + 16 + 36)
+                ig = (x * 12 + y * 16) / 64
 
-                c = Color.FromArgb(ir, z, ig, ib)
+                c = Color.FromArgb(z, ir, ig, ib)
                 Using LinePen As New Pen(c, 1)
-                    g.DrawLine(LinePen, px1, py1, px2, py2)
+                    g.DrawLine(LinePen, px1, py1, px2, py1)
                 End Using
 
             Next

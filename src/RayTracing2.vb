@@ -125,16 +125,16 @@ Public Class RayTracing2
     End Sub
     Public Sub RT_title()
         Dim IY, IX As Integer
-        Dim GRN As Integer
+        Dim RED As Integer
         Dim DCOLOR As Color
         For IY = 0 To 479
             TextBox2.Text = Str(IY)
             TextBox2.Refresh()
-            GRN = CInt(240 - IY / 2)
+            RED = CInt(240 - IY / 2)
             For IX = 0 To 639
-                ' FromArgb takes alpha first, so GRN lands in red. Every channel stays within 0 to
-                ' 255 over the 640×480 loop.
-                DCOLOR = Color.FromArgb(CInt(IX / 4 + 64), GRN, CInt((IX * 12 + IY * 16) / 64), _
+                ' FromArgb takes alpha first, then RED. Every channel stays within 0 to 255 over the
+                ' 640×480 loop.
+                DCOLOR = Color.FromArgb(CInt(IX / 4 + 64), RED, CInt((IX * 12 + IY * 16) / 64), _
                         CInt(220 - IX / 4))
                 Using LinePen As New Pen(DCOLOR, 1)
                     g.DrawLine(LinePen, CSng(IX), CSng(IY), CSng(IX + 1), CSng(IY))

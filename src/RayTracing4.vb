@@ -171,32 +171,30 @@ Public Class RayTracing4
     '3次元 タイトル画面
     '
     Public Sub RT_title()
-        Dim R, GN, B, BG As Integer
+        Dim Alp, R, GN, B As Integer
         Dim rgbX As Color
         Dim GST As Integer
         Dim GS As Integer
-        Dim GSX, GSX1, GSY, GSY1 As Single
+        Dim GSX, GSX1, GSY As Single
         'GST : タイトル画面の行番号
-        GST = 0
         'GS  : タイトル画面の列番号
         For GST = 0 To 479
             TextBox2.Text = Str(GST)
             TextBox2.Refresh()
-            BG = 240 - GST / 2
+            R = 240 - GST / 2
             GSY = GST
-            GSY1 = GSY
             For GS = 0 To 639
                 GSX = GS
                 GSX1 = GSX + 1
-                ' Over 640 x 480 every value stays within 0..255: R runs 64..224, GN 220..60, BG
-                ' 240..0, and B peaks at (639*12 + 479*16)/64 ≈ 240.
-                R = GS / 4 + 64
-                GN = 220 - GS / 4
-                B = (GS * 12 + GST * 16) / 64
+                ' Over 640 x 480 every value stays within 0..255: Alp runs 64..224, B 220..60, R
+                ' 240..0, and GN peaks at (639*12 + 479*16)/64 ≈ 240.
+                Alp = GS / 4 + 64
+                B = 220 - GS / 4
+                GN = (GS * 12 + GST * 16) / 64
                 '矩形関数の色をタイトル画面用のRBG値とする
-                rgbX = Color.FromArgb(R, BG, B, GN)
+                rgbX = Color.FromArgb(Alp, R, GN, B)
                 Using LinePen As New Pen(rgbX, 1)
-                    g.DrawLine(LinePen, GSX, GSY, GSX1, GSY1)
+                    g.DrawLine(LinePen, GSX, GSY, GSX1, GSY)
                 End Using
             Next GS
         Next GST

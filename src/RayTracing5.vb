@@ -397,7 +397,7 @@ Public Class RayTracing5
     End Sub
     Public Sub RT_title()
 
-        Dim IR As Integer
+        Dim IA As Integer
         Dim IG As Integer
         Dim IB As Integer
         Dim X1 As Single
@@ -405,29 +405,27 @@ Public Class RayTracing5
         '
         Dim IY As Integer
         Dim IX As Integer
-        Dim Y1 As Integer
+        Dim IR As Integer
         Dim Y2 As Single
-        Dim Y3 As Single
         '
         Dim COL As Color
         '
         For IY = 0 To 479
             TextBox2.Text = Str(IY)
             TextBox2.Refresh()
-            Y1 = 240 - IY / 2
+            IR = 240 - IY / 2
             Y2 = IY
-            Y3 = Y2
             For IX = 0 To 639
                 X1 = IX
                 X2 = X1 + 1
-                IR = IX / 4 + 64
-                IG = 220 - IX / 4
-                IB = (IX * 12 + IY * 16) / 64
-                ' Color.FromArgb takes alpha first, so IR sets the alpha (64..224) and Y1 the red.
-                ' All four stay within 0..255: IB peaks at 240 and IG bottoms out at 60.
-                COL = Color.FromArgb(IR, Y1, IB, IG)
+                IA = IX / 4 + 64
+                IB = 220 - IX / 4
+                IG = (IX * 12 + IY * 16) / 64
+                ' Color.FromArgb takes alpha first: IA sets the alpha (64..224) and IR the red.
+                ' All four stay within 0..255: IG peaks at 240 and IB bottoms out at 60.
+                COL = Color.FromArgb(IA, IR, IG, IB)
                 Using LinePen As New System.Drawing.Pen(COL, 1)
-                    g.DrawLine(LinePen, X1, Y2, X2, Y3)
+                    g.DrawLine(LinePen, X1, Y2, X2, Y2)
                 End Using
             Next IX
         Next IY
@@ -1548,10 +1546,10 @@ SHADOWEND:
         Dim Y1 As Single
         Dim Y2 As Single
 
+        Dim IA As Integer
         Dim IR As Integer
         Dim IG As Integer
         Dim IB As Integer
-        Dim IC As Integer
         Dim COL As Color
 
 
@@ -1560,13 +1558,13 @@ SHADOWEND:
         Y1 = IYSMX - IY
         X2 = X1 + 0.1
         Y2 = Y1 + 0.1
-        IR = 255
-        IG = RD
-        IB = GR
-        IC = BL
+        IA = 255
+        IR = RD
+        IG = GR
+        IB = BL
 
         ' Alpha 255 makes the pixel opaque. RD, GR and BL were capped at 255 in RT_main.
-        COL = Color.FromArgb(IR, IG, IB, IC)
+        COL = Color.FromArgb(IA, IR, IG, IB)
 
         Using LinePen As New System.Drawing.Pen(COL, 1)
             g.DrawLine(LinePen, X1, Y1, X2, Y2)
