@@ -516,7 +516,7 @@ Public Class RayTracing2
                             ' Pushing the point EPS1 past the surface makes the INSIDE tests judge
                             ' it off the surface being hit.
                             TIN = T + EPS1
-                            If TIN >= TMN Then GoTo Out_of_CROSS_Loop
+                            If TIN >= TMN Then GoTo CROSSAND
                             XIN = VX * TIN + CX
                             YIN = VY * TIN + CY
                             ZIN = VZ * TIN + CZ
@@ -531,7 +531,7 @@ Public Class RayTracing2
                                         ' A hit counts only where it lies inside every other
                                         ' primitive of the same AND group.
                                         If INSD < 0 Then
-                                            GoTo Out_of_CROSS_Loop
+                                            GoTo CROSSAND
                                         End If
                                     End If
                                 Next IANDB
@@ -546,7 +546,7 @@ Public Class RayTracing2
                             ISBOXX = ISBOX
                         End If
                     End If
-Out_of_CROSS_Loop:
+CROSSAND:
                 Next IAND
             Next IORB
         Next IBV
@@ -799,14 +799,14 @@ Out_of_CASE2:
                 BRIGHT = 0.0#
             Else
                 SHADOW()
-                If BRIGHT = 0.0# Then GoTo Out_of_ILGNext
+                If BRIGHT = 0.0# Then GoTo skip_diffuse
                 BRE = LGT * BRIGHT * ENERGY
                 DIFF = CDIFF(IPR) * COSTH * BRE
                 RD = RD + DIFF * IRP
                 GR = GR + DIFF * IGP
                 BL = BL + DIFF * IBP
             End If
-Out_of_ILGNext:
+skip_diffuse:
             If SR = 0 Then Continue For
             If ILGT(IPR) = 0 Or BRIGHT = 0 Then Continue For
             ' H is the unit half vector between the directions toward the light and toward the

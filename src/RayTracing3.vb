@@ -80,7 +80,7 @@ Public Class RayTracing3
 
     Public Sub PictureBox1_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles PictureBox1.Paint
         g = e.Graphics
-        Dim FileNo As Integer
+        Dim FileNoWid As Integer
         Dim DataStr As String
         Select Case Status
             Case 0 'title draw
@@ -125,8 +125,8 @@ Public Class RayTracing3
                         ' Item text is " n, FILE". Removing all but the first two characters
                         ' leaves the number, e.g. " 5, CUP.txt" gives Val(" 5") = 5.
                         If Len(DataStr) = 0 Then DataStr = " 1, VB01.txt"
-                        FileNo = Len(DataStr) - 2
-                        NewStatus = Val(DataStr.Remove(2, FileNo))
+                        FileNoWid = Len(DataStr) - 2
+                        NewStatus = Val(DataStr.Remove(2, FileNoWid))
                         ' The first render after the title always runs. Otherwise the same file is
                         ' not traced again unless the button asks for it.
                         If (NewStatus <> Status) Or oldStatus = 0 Then
@@ -453,10 +453,10 @@ START100:
         ShiftUp = TextBox4.Text
         RotTh = Val(RotRight)
         If Math.Abs(RotTh) > 180 Then RotTh = 180 * Math.Sign(RotTh)
-        Dim ra As Double
-        ra = RotTh / 180.0 * Math.PI
-        VPNX = VPNAX * Math.Cos(ra) - VPNAY * Math.Sin(ra)
-        VPNY = VPNAX * Math.Sin(ra) + VPNAY * Math.Cos(ra)
+        Dim RotRad As Double
+        RotRad = RotTh / 180.0 * Math.PI
+        VPNX = VPNAX * Math.Cos(RotRad) - VPNAY * Math.Sin(RotRad)
+        VPNY = VPNAX * Math.Sin(RotRad) + VPNAY * Math.Cos(RotRad)
         VPNAX = VPNX : VPNAY = VPNY
         ShiftDz = Val(ShiftUp) / 100
         If Math.Abs(ShiftDz) > 0.5 Then ShiftDz = 0.5 * Math.Sign(ShiftDz)
@@ -784,12 +784,12 @@ NEXTIAND:
                 BRIGHT = 0
             Else
                 Call SHADOW()
-                If BRIGHT = 0 Then GoTo ENDLOOP5
+                If BRIGHT = 0 Then GoTo skip_diffuse
                 BRE = LGT * BRIGHT * ENERGY
                 DIFF = CDIFF(IPR) * COSTH * BRE
                 RD = RD + DIFF * IRP : GR = GR + DIFF * IGP : BL = BL + DIFF * IBP
             End If
-ENDLOOP5:
+skip_diffuse:
             If (SR = 0) Then Continue For
             If (ILGT(IPR) = 0 Or BRIGHT = 0) Then Continue For
             HAX = -(LX + VX) : HAY = -(LY + VY) : HAZ = -(LZ + VZ)
@@ -891,7 +891,7 @@ ENDLOOP5:
                     ' BRIGHT by its CTRNSP, and Exit For keeps the same body from counting twice.
                     If KSF(IPRA) <> 3 Then
                         BRIGHT = 0
-                        GoTo Label30
+                        GoTo SHADOWEND
                     End If
                     BRIGHT = CTRNSP(IPRA) * BRIGHT
                     Exit For
@@ -899,7 +899,7 @@ NEXTIAND:
                 Next
             Next
         Next
-Label30:
+SHADOWEND:
         VX = VXT : VY = VYT : VZ = VZT : IOUT = IOUTA
     End Sub
 

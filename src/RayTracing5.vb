@@ -1353,7 +1353,7 @@ NEXTLIGHT:
                         If IANDB <> IAND Then
                             IPRB = MAND(IOR, IANDB)
                             Call INSIDE()
-                            If INSD < 0 Then GoTo NOTR
+                            If INSD < 0 Then GoTo NEXTAND
                         End If
                     Next IANDB
                     If KSF(IPRA) <> 3 Then
@@ -1365,7 +1365,7 @@ NEXTLIGHT:
                         ' still dim or block the light.
                         Exit For
                     End If
-NOTR:
+NEXTAND:
                 Next IAND
             Next IORB
         Next IBV
