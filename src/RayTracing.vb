@@ -753,24 +753,24 @@ CROSSAND:       Next
             ' The same quadratic with right-hand side 0. The products are formed in Double and
             ' only the results are narrowed to Single.
             Case 4
-                VXdbl = CType(VX, Double)
-                VYdbl = CType(VY, Double)
-                VZdbl = CType(VZ, Double)
-                CMXdbl = CDbl(CMX)
-                CMYdbl = CDbl(CMY)
-                CMZdbl = CDbl(CMZ)
-                Adbl = CDbl(A)
-                Bdbl = CDbl(B)
-                C_dbl = CDbl(C)
+                VXdbl = VX
+                VYdbl = VY
+                VZdbl = VZ
+                CMXdbl = CMX
+                CMYdbl = CMY
+                CMZdbl = CMZ
+                Adbl = A
+                Bdbl = B
+                C_dbl = C
                 ACdbl = VXdbl * VXdbl * Adbl + VYdbl * VYdbl * Bdbl + VZdbl * VZdbl * C_dbl
 
                 BCdbl = CMXdbl * VXdbl * Adbl + CMYdbl * VYdbl * Bdbl + CMZdbl * VZdbl * C_dbl
                 CCdbl = CMXdbl * CMXdbl * Adbl + CMYdbl * CMYdbl * Bdbl + CMZdbl * CMZdbl * C_dbl
 
                 If IROTP(IPRA) <> 0 Then
-                    AXYdbl = CDbl(AXYP(IPRA))
-                    AYZdbl = CDbl(AYZP(IPRA))
-                    AZXdbl = CDbl(AZXP(IPRA))
+                    AXYdbl = AXYP(IPRA)
+                    AYZdbl = AYZP(IPRA)
+                    AZXdbl = AZXP(IPRA)
                     ACdbl = ACdbl + 2.0 * (VXdbl * VYdbl * AXYdbl + VYdbl * VZdbl * AYZdbl + VZdbl * VXdbl * AZXdbl)
 
                     BCdbl = BCdbl + (CMXdbl * VYdbl + CMYdbl * VXdbl) * AXYdbl _
@@ -780,9 +780,9 @@ CROSSAND:       Next
                         + CMYdbl * CMZdbl * AYZdbl + CMZdbl * CMXdbl * AZXdbl)
                 End If
 
-                AC = CType(ACdbl, Single)
-                BC = CType(BCdbl, Single)
-                CC = CType(CCdbl, Single)
+                AC = ACdbl
+                BC = BCdbl
+                CC = CCdbl
 
                 ' When AC is 0 the equation is linear, 2·BC·t + CC = 0. If BC is 0 as well, there
                 ' is no hit.
@@ -795,7 +795,7 @@ CROSSAND:       Next
                     If T <= EPS2 Then ICROSS = -1 : Return
                 Else
                     DCdbl = BCdbl * BCdbl - ACdbl * CCdbl
-                    DC = CType(DCdbl, Single)
+                    DC = DCdbl
                     If DC < 0.0 Then ICROSS = -1 : Return
                     If ISGO > 0 Then
                         T = (-BC - Sqrt(DC)) / AC

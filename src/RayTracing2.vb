@@ -130,12 +130,12 @@ Public Class RayTracing2
         For IY = 0 To 479
             TextBox2.Text = Str(IY)
             TextBox2.Refresh()
-            RED = CInt(240 - IY / 2)
+            RED = 240 - IY / 2
             For IX = 0 To 639
                 ' FromArgb takes alpha first, then RED. Every channel stays within 0 to 255 over the
                 ' 640×480 loop.
-                DCOLOR = Color.FromArgb(CInt(IX / 4 + 64), RED, CInt((IX * 12 + IY * 16) / 64), _
-                        CInt(220 - IX / 4))
+                DCOLOR = Color.FromArgb(IX / 4 + 64, RED, (IX * 12 + IY * 16) / 64, _
+                        220 - IX / 4)
                 Using LinePen As New Pen(DCOLOR, 1)
                     g.DrawLine(LinePen, CSng(IX), CSng(IY), CSng(IX + 1), CSng(IY))
                 End Using
@@ -167,7 +167,7 @@ Public Class RayTracing2
         For IY = 0 To IYMX2
             TextBox2.Text = Str(IY)
             TextBox2.Refresh()
-            YS = CSng(IY) * 0.5 - YMXH
+            YS = IY * 0.5 - YMXH
             ' VAN is the length of the ray vector -DD·VPN + XS·UL + YS·VL. It equals Sqrt(DD² +
             ' XS² + YS²) only because VPN, UL and VL are mutually perpendicular unit vectors as
             ' INITPR builds them.
@@ -176,11 +176,11 @@ Public Class RayTracing2
             VBY = -DDNY + YS * VLY
             VBZ = -DDNZ + YS * VLZ
             For IX = 0 To IXMX2
-                XS = CSng(IX) * 0.5 - XMXH
+                XS = IX * 0.5 - XMXH
                 CX = CXI
                 CY = CYI
                 CZ = CZI
-                VAN = CSng(Math.Sqrt(VNY2 + XS * XS))
+                VAN = Math.Sqrt(VNY2 + XS * XS)
                 VAX = VBX + XS * ULX
                 VAY = VBY + XS * ULY
                 ' UL always has a zero Z component, so XS adds nothing to Z.
@@ -395,9 +395,9 @@ Public Class RayTracing2
                     C = CP(IPR)
                     ' A semi-axis length becomes a quadric coefficient whose sign is kept. 2 gives
                     ' 0.25 and -2 gives -0.25, while 0 stays 0, so that term drops out.
-                    If A <> 0 Then AP(IPR) = CSng(System.Math.Sign(A)) / CSng(A * A)
-                    If B <> 0 Then BP(IPR) = CSng(System.Math.Sign(B)) / CSng(B * B)
-                    If C <> 0 Then CP(IPR) = CSng(System.Math.Sign(C)) / CSng(C * C)
+                    If A <> 0 Then AP(IPR) = Math.Sign(A) / (A * A)
+                    If B <> 0 Then BP(IPR) = Math.Sign(B) / (B * B)
+                    If C <> 0 Then CP(IPR) = Math.Sign(C) / (C * C)
                     ' INITR reads IPR and the converted coefficients, so it must run after the
                     ' conversion above.
                     If IROTP(IPR) = 1 Then INITR()
@@ -410,13 +410,13 @@ Public Class RayTracing2
         ' When looking straight along Z, the horizontal axis cannot be derived from VPN, so fixed
         ' axes are used.
         If VPNX = 0 And VPNY = 0 Then
-            ULX = CSng(System.Math.Sign(VPNZ))
+            ULX = Math.Sign(VPNZ)
             ULY = 0
             VLX = 0
             VLY = 1
             VLZ = 0
         Else
-            EZ = CSng(Math.Sqrt(VPNX * VPNX + VPNY * VPNY))
+            EZ = Math.Sqrt(VPNX * VPNX + VPNY * VPNY)
             ' UL is horizontal and VL completes a right-handed frame with the view normal.
             ULX = -VPNY / EZ
             ULY = VPNX / EZ
@@ -428,7 +428,7 @@ Public Class RayTracing2
         IYMX = IYMX1 - 1
         ' FX is pixels per world unit, so DD puts the eye distance in the same pixel units as XS
         ' and YS.
-        FX = CSng(IXMX) / WDU
+        FX = IXMX / WDU
         DD = D * FX
         ' The eye sits D beyond RX, RY, RZ along VPN, and rays travel back along -VPN.
         CXI = RX + D * VPNX
@@ -437,8 +437,8 @@ Public Class RayTracing2
         DDNX = DD * VPNX
         DDNY = DD * VPNY
         DDNZ = DD * VPNZ
-        XMXH = CSng(IXMX) / 2
-        YMXH = CSng(IYMX) / 2
+        XMXH = IXMX / 2
+        YMXH = IYMX / 2
         For ILG = 1 To NLG
             LAX = LGX(ILG)
             LAY = LGY(ILG)
@@ -449,8 +449,8 @@ Public Class RayTracing2
             LZA(ILG) = LAZ / LAN
         Next ILG
         ' Both offsets scale with the scene width. With WDU = 10, EPS1 = 0.0001 and EPS2 = 0.0002.
-        EPS1 = CSng(WDU * 0.00001)
-        EPS2 = CSng(WDU * 0.00002)
+        EPS1 = WDU * 0.00001
+        EPS2 = WDU * 0.00002
     End Sub
     Public Sub INITR()
         ' This is degrees to radians. U, V and N are the rows of the rotation, and the quadric
@@ -459,12 +459,12 @@ Public Class RayTracing2
         THX = DGX(IPR) * DGR
         THY = DGY(IPR) * DGR
         THZ = DGZ(IPR) * DGR
-        CSX = CSng(Math.Cos(THX))
-        CSY = CSng(Math.Cos(THY))
-        CSZ = CSng(Math.Cos(THZ))
-        SNX = CSng(Math.Sin(THX))
-        SNY = CSng(Math.Sin(THY))
-        SNZ = CSng(Math.Sin(THZ))
+        CSX = Math.Cos(THX)
+        CSY = Math.Cos(THY)
+        CSZ = Math.Cos(THZ)
+        SNX = Math.Sin(THX)
+        SNY = Math.Sin(THY)
+        SNZ = Math.Sin(THZ)
         UAX = CSY * CSZ
         UAY = CSY * SNZ
         UAZ = -SNY
@@ -487,7 +487,7 @@ Public Class RayTracing2
     Public Sub CROSS()
         ' 1E10 is exactly representable as a Single, so the equality test after the loop reliably
         ' means that nothing was hit.
-        TMN = CSng(10000000000.0#)
+        TMN = 10000000000.0#
         For IBV = 1 To IBVMX
             IPRA = MBV(IBV)
             If IPRA < 99 Then
@@ -662,24 +662,24 @@ CROSSAND:
                     ICROSS = -1
                 Else
                     If ISGO > 0 Then
-                        T = CSng((-BC - System.Math.Sqrt(DC)) / AC)
+                        T = (-BC - Math.Sqrt(DC)) / AC
                     Else
-                        T = CSng((-BC + System.Math.Sqrt(DC)) / AC)
+                        T = (-BC + Math.Sqrt(DC)) / AC
                     End If
                     If T <= EPS2 Then ICROSS = -1
                 End If
             ' This is the same quadric without the -1, computed in Double to limit cancellation in
             ' BC² - AC·CC.
             Case 4
-                VXdbl = CDbl(VX)
-                VYdbl = CDbl(VY)
-                VZdbl = CDbl(VZ)
-                CMXdbl = CDbl(CMX)
-                CMYdbl = CDbl(CMY)
-                CMZdbl = CDbl(CMZ)
-                Adbl = CDbl(A)
-                Bdbl = CDbl(B)
-                C_dbl = CDbl(C)
+                VXdbl = VX
+                VYdbl = VY
+                VZdbl = VZ
+                CMXdbl = CMX
+                CMYdbl = CMY
+                CMZdbl = CMZ
+                Adbl = A
+                Bdbl = B
+                C_dbl = C
                 ACdbl = VXdbl * VXdbl * Adbl + VYdbl * VYdbl * Bdbl + _
                         VZdbl * VZdbl * C_dbl
                 BCdbl = CMXdbl * VXdbl * Adbl + CMYdbl * VYdbl * Bdbl + _
@@ -697,9 +697,9 @@ CROSSAND:
                     CCdbl = CCdbl + 2 * (CMXdbl * CMYdbl * AXYdbl + CMYdbl * CMZdbl * AYZdbl + _
                              CMZdbl * CMXdbl * AZXdbl)
                 End If
-                AC = CSng(ACdbl)
-                BC = CSng(BCdbl)
-                CC = CSng(CCdbl)
+                AC = ACdbl
+                BC = BCdbl
+                CC = CCdbl
                 ' With AC = 0 the equation is linear: 2BC·t + CC = 0.
                 If AC = 0 Then
                     If BC = 0 Then
@@ -710,14 +710,14 @@ CROSSAND:
                     End If
                 Else
                     DCdbl = BCdbl * BCdbl - ACdbl * CCdbl
-                    DC = CSng(DCdbl)
+                    DC = DCdbl
                     If DC < 0 Then
                         ICROSS = -1
                     Else
                         If ISGO > 0 Then
-                            T = CSng((-BC - System.Math.Sqrt(DC)) / AC)
+                            T = (-BC - Math.Sqrt(DC)) / AC
                         Else
-                            T = CSng((-BC + System.Math.Sqrt(DC)) / AC)
+                            T = (-BC + Math.Sqrt(DC)) / AC
                         End If
                         If T <= EPS2 Then ICROSS = -1
                     End If
@@ -734,7 +734,7 @@ Out_of_CASE2:
             Case 1
                 ' For planes a negative ISGP was folded into the normal by INITPR. The point is
                 ' inside when it lies behind the normal.
-                INSD = -CInt(System.Math.Sign(AP(IPRB) * CMX + BP(IPRB) * CMY + CP(IPRB) * CMZ))
+                INSD = -Math.Sign(AP(IPRB) * CMX + BP(IPRB) * CMY + CP(IPRB) * CMZ)
                 Exit Sub
             Case 2
                 INSD = -ISG
@@ -754,7 +754,7 @@ Out_of_CASE2:
                         CMZ * CMZ * CP(IPRB)
                 If IROTP(IPRB) <> 0 Then
                     FINSD = FINSD + 2 * (CMX * CMY * AXYP(IPRB) + CMY * CMZ * AYZP(IPRB) + CMZ * CMX * AZXP(IPRB))
-                    INSD = -CInt(System.Math.Sign(ISG * FINSD))
+                    INSD = -Math.Sign(ISG * FINSD)
                     Exit Sub
                 End If
             Case Else
@@ -814,7 +814,7 @@ skip_diffuse:
             HAX = -(LX + VX)
             HAY = -(LY + VY)
             HAZ = -(LZ + VZ)
-            HAN = CSng(Math.Sqrt(HAX * HAX + HAY * HAY + HAZ * HAZ))
+            HAN = Math.Sqrt(HAX * HAX + HAY * HAY + HAZ * HAZ)
             HX = HAX / HAN
             HY = HAY / HAN
             HZ = HAZ / HAN
@@ -822,7 +822,7 @@ skip_diffuse:
             If COSBT <= 0 Then Continue For
             ' The highlight is added equally to all three channels and scales with COSBT raised to
             ' KPLGT.
-            HL = CSng(SR * Math.Pow(COSBT, KPLGT(IPR)) * BRE * ILGT(IPR))
+            HL = SR * Math.Pow(COSBT, KPLGT(IPR)) * BRE * ILGT(IPR)
             RD = RD + HL
             GR = GR + HL
             BL = BL + HL
@@ -842,17 +842,17 @@ skip_diffuse:
                 Select Case ISBOX
                     Case 1
                         ' A box normal always faces against the incoming ray, whatever IOUT is.
-                        NX = -CSng(System.Math.Sign(VX))
+                        NX = -Math.Sign(VX)
                         NY = 0
                         NZ = 0
                     Case 2
                         NX = 0
-                        NY = -CSng(System.Math.Sign(VY))
+                        NY = -Math.Sign(VY)
                         NZ = 0
                     Case 3
                         NX = 0
                         NY = 0
-                        NZ = -CSng(System.Math.Sign(VZ))
+                        NZ = -Math.Sign(VZ)
                 End Select
                 Exit Sub
             Case 3, 4
@@ -867,7 +867,7 @@ skip_diffuse:
                     NAY = NAY + CMZ * AYZ + CMX * AXY
                     NAZ = NAZ + CMX * AZX + CMY * AYZ
                 End If
-                NAN = CSng(Math.Sqrt(NAX * NAX + NAY * NAY + NAZ * NAZ))
+                NAN = Math.Sqrt(NAX * NAX + NAY * NAY + NAZ * NAZ)
                 ' The gradient vanishes at the centre. Using 1 avoids a division by zero there.
                 If NAN = 0 Then NAN = 1
                 NN = 1 / NAN * ISGO
@@ -969,7 +969,7 @@ Out_of_Shadow:
                 ' VB Mod keeps the sign of the dividend, so negative CMY gives values of 0 or
                 ' less, which are wrapped into 1 to 6. The bits then map 4 to green, 2 to red and
                 ' 1 to blue.
-                JCOLR = CInt(Int(CMY / DTXTR) Mod 6 + 1)
+                JCOLR = Int(CMY / DTXTR) Mod 6 + 1
                 If JCOLR <= 0 Then JCOLR = JCOLR + 6
                 IR(IPR) = 0
                 IG(IPR) = 0
@@ -985,9 +985,9 @@ Out_of_Shadow:
                 If JCOLR = 1 Then IB(IPR) = 255
             Case 3
                 If CMX <> 0 Then
-                    TH = CSng(Math.Atan(CMY / CMX))
+                    TH = Math.Atan(CMY / CMX)
                 Else
-                    TH = CSng(System.Math.Sign(CMY) * 1.5708)
+                    TH = Math.Sign(CMY) * 1.5708
                 End If
                 If CMX < 0 Then
                     TH = TH + 3.14159
@@ -1017,12 +1017,12 @@ Out_of_Shadow:
             SR = 1
             TR = 0
         Else
-            NCOSP = CSng(Math.Sqrt(NCP2))
+            NCOSP = Math.Sqrt(NCP2)
             ' Fresnel reflectance averaged over two polarisations. With N = 1.5 and COST = 1, SA =
             ' SB = 0.04, so SR = 0.04 and TR = 0.96.
-            SA = CSng(Math.Pow((COST - NCOSP) / (COST + NCOSP), 2))
+            SA = Math.Pow((COST - NCOSP) / (COST + NCOSP), 2)
             N2COST = N * N * COST
-            SB = CSng(Math.Pow((N2COST - NCOSP) / (N2COST + NCOSP), 2))
+            SB = Math.Pow((N2COST - NCOSP) / (N2COST + NCOSP), 2)
             SR = (SA + SB) / 2
             TR = 1 - SR
         End If
@@ -1086,10 +1086,10 @@ Out_of_Shadow:
         Dim ColorW As Color
         Dim IXS As Single
         Dim IYS As Single
-        IXS = CSng(IX)
+        IXS = IX
         ' Screen Y grows downward, so row 0 is drawn at the bottom.
-        IYS = CSng(IYSMX - IY)
-        ColorW = Color.FromArgb(255, CInt(RD), CInt(GR), CInt(BL))
+        IYS = IYSMX - IY
+        ColorW = Color.FromArgb(255, RD, GR, BL)
         ' A 0.1-long line paints a single pixel.
         Using LinePen As New Pen(ColorW, 1)
             g.DrawLine(LinePen, IXS, IYS, CSng(IXS + 0.1), CSng(IYS + 0.1))

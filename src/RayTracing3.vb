@@ -708,8 +708,8 @@ NEXTIAND:
                     If (DC < 0) Then
                         ICROSS = -1
                     Else
-                        If (ISGO > 0) Then T = (-BC - Math.Sqrt(CDbl(DC))) / AC _
-                            Else T = (-BC + Math.Sqrt(CDbl(DC))) / AC
+                        If (ISGO > 0) Then T = (-BC - Math.Sqrt(DC)) / AC _
+                            Else T = (-BC + Math.Sqrt(DC)) / AC
                         If (T <= EPS2) Then ICROSS = -1
                     End If
                 End If

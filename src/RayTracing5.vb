@@ -595,7 +595,7 @@ Public Class RayTracing5
         If Len(COMBOSTR) = 0 Then COMBOSTR = " 1, PLANTER.txt"
         LENNO = Len(COMBOSTR) - 2
         NewStatus = Val(COMBOSTR.Remove(2, LENNO))
-        TextBox1.Text = CStr(COMBOSTR) + "入力、演算中"
+        TextBox1.Text = COMBOSTR + "入力、演算中"
         TextBox1.Refresh()
         ' The item text is "NN, name": the first two characters give the scene number and the file
         ' name starts at character 4, e.g. "10, CRYS.txt" gives 10 and "CRYS.txt". The name is
