@@ -581,7 +581,7 @@ Public Class RayTracing4
         End If
         'Microsoft Visual Basicの三角関数は、角度を弧度法で指定しなければならない。
         'Cos,Sin,Tan,Atan関数はラジアンで渡し、返す値もラジアンでなければならない。
-        RotRad = RotTh / 180 * 3.141592653589793
+        RotRad = RotTh / 180 * PI
         RotCos = Cos(RotRad)
         RotSin = Sin(RotRad)
         VPNX = VPNAX * RotCos - VPNAY * RotSin
