@@ -1013,13 +1013,13 @@ SHADOWEND:
         g = e.Graphics
         Dim Ja, Jr, Jb, Jg As Integer
         Dim crvfix As Color
-        Dim XS As Single
+        Dim XE As Single
         Dim YS As Single
         Dim YE As Single
         ' Y is flipped so that IY = 0 lands on the bottom row, 479. The 0.1-long line marks a
         ' single pixel.
         YS = IYSMX - IY
-        XS = IX + 0.1
+        XE = IX + 0.1
         YE = YS + 0.1
         Ja = 255
         Jr = RD
@@ -1027,7 +1027,7 @@ SHADOWEND:
         Jb = BL
         crvfix = Color.FromArgb(Ja, Jr, Jg, Jb)
         Using LinePen As New Pen(crvfix)
-            g.DrawLine(LinePen, IX, YS, XS, YE)
+            g.DrawLine(LinePen, IX, YS, XE, YE)
         End Using
     End Sub
 End Class

@@ -715,8 +715,8 @@ Public Class RayTracing5
 
         '   IROTP(IPR)=1 if IROT=1 or 0 if IROT=0
         Dim RotRad As Double
-        Dim CosTh As Double
-        Dim SinTh As Double
+        Dim RotCos As Double
+        Dim RotSin As Double
 
         For IPR = 1 To IPRMX
             KPRP = KPR(IPR)
@@ -775,10 +775,10 @@ Public Class RayTracing5
         ' Limited to ±180°. The view direction turns about the z axis.
         If Math.Abs(RotTh) > 180.0 Then RotTh = 180.0 * Math.Sign(RotTh)
         RotRad = RotTh / 180.0 * Math.PI
-        CosTh = Math.Cos(RotRad)
-        SinTh = Math.Sin(RotRad)
-        VPNX = VPNAX * CosTh - VPNAY * SinTh
-        VPNY = VPNAX * SinTh + VPNAY * CosTh
+        RotCos = Math.Cos(RotRad)
+        RotSin = Math.Sin(RotRad)
+        VPNX = VPNAX * RotCos - VPNAY * RotSin
+        VPNY = VPNAX * RotSin + VPNAY * RotCos
         VPNAX = VPNX
         VPNAY = VPNY
         '視点の移動
